@@ -258,7 +258,7 @@ Section4:
                 End If
 
                 lStep = " Download Ramp8-App.bin "
-                P("Download RT-Alerts-App.bin")
+                P("Download Ramp8-App.bin")
                 LS = "http://www.updates.example/install-R8/Ramp8-App.bin"
                 LS3 = APF & "\Ramp8-App.bin"
                 LS4 = APF & "\Ramp8-App.exe"
