@@ -41,7 +41,7 @@ Public Class StartupTests
         Assert.True(File.Exists(InApf("Ramp8.exe.config")))
         Assert.False(File.Exists(InApf("Ramp8.exe")))
         AssertServedAppInstalledAndStarted()
-        Assert.Contains("LocalVersion.txt Not Found." & vbCrLf & "New Ramp8-App.bin download required.", Progress)
+        Assert.Contains("LocalVersion.txt Not Found." & vbCrLf & "New Ramp8-App.bin download required." & vbCrLf & "Download Ramp8-App.bin", Progress)
         Assert.Contains("Copy Ramp8-App.bin to Ramp8-App.exe Completed" & vbCrLf & "Shell to Ramp8-App.exe Started", Progress)
     End Sub
 
