@@ -5,7 +5,7 @@
 # Where there is no DISPLAY it runs itself again under Xvfb.
 set -eu
 cd "$(dirname "$0")"
-[ -n "${DISPLAY:-}" ] || exec xvfb-run -a -s "-screen 0 1024x768x24" bash "$0" "$@"
+[ -n "${DISPLAY:-}" ] || exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" bash "$0" "$@"
 
 dotnet build tests/Ramp8.Tests -nologo -v q
 server="nginx -p $PWD/stubs/update-server -c nginx.conf"
