@@ -152,7 +152,7 @@ Public Class Form1
             lStep = " Download WebVersion.txt "
             ' Download the WebVersion.txt
             P("Navigatr to WebVersion.txt")
-            LS = "http://www.updates.example/install-R8/webversion.txt"
+            LS = "https://www.updates.example/install-R8/webversion.txt"
             WebBrowser1.Navigate(LS)
             While WebBrowser1.ReadyState <> WebBrowserReadyState.Complete
                 Application.DoEvents()
@@ -259,7 +259,7 @@ Section4:
 
                 lStep = " Download Ramp8-App.bin "
                 P("Download Ramp8-App.bin")
-                LS = "http://www.updates.example/install-R8/Ramp8-App.bin"
+                LS = "https://www.updates.example/install-R8/Ramp8-App.bin"
                 LS3 = APF & "\Ramp8-App.bin"
                 LS4 = APF & "\Ramp8-App.exe"
                 Client.DownloadFile(LS, LS3)

@@ -1,6 +1,6 @@
 ' Stand-in for the page engine (a renderer) of Mono's WebBrowser control, which Debian does not package.
-' It renders nothing: Navigation.Go(url) fetches the page with WebClient (so http_proxy applies),
-' raises LoadFinished, which sets the control's ReadyState to Complete, and Document.Body.InnerHTML
+' It renders nothing: Navigation.Go(url) fetches the page with WebClient (so HTTPS checks the server's
+' certificate), raises LoadFinished, which sets the control's ReadyState to Complete, and Document.Body.InnerHTML
 ' answers the fetched text. Every other call answers the engine itself where it asks for an interface,
 ' else its type's default.
 ' Visual Basic cannot declare IWebBrowser's CreateNewWindow event (its delegate returns a value), so the

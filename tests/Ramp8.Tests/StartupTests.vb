@@ -1,6 +1,6 @@
 ' Starts the real Ramp8.exe as a user does, with an APPDATA of its own, and waits for it to end by itself.
-' Run through `bash run.sh test`, which serves the stub update server and sets DISPLAY, http_proxy,
-' MONO_IOMAP, MONO_BROWSER_ENGINE and MONO_PATH.
+' Run through `bash run.sh test`, which serves the stub update server over HTTPS only, points www.updates.example
+' at it and sets DISPLAY, XDG_CONFIG_HOME (Mono's trust of its certificate), MONO_IOMAP, MONO_BROWSER_ENGINE and MONO_PATH.
 Public Class StartupTests
     Implements IDisposable
 
