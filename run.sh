@@ -15,16 +15,17 @@ if ! grep -q www.updates.example /etc/hosts; then
 fi
 
 dotnet build tests/Ramp8.Tests -nologo -v q
+export XDG_CONFIG_HOME=$PWD/$local
 rm -rf $local/.mono
 openssl req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=www.updates.example \
     -addext subjectAltName=DNS:www.updates.example -keyout $local/key.pem -out $local/cert.pem 2>/dev/null
-XDG_CONFIG_HOME=$PWD/$local cert-sync --quiet --user $local/cert.pem
+cert-sync --quiet --user $local/cert.pem
 server="nginx -p $PWD/stubs/update-server -c nginx.conf"
 $server -s stop 2>/dev/null || true
 $server
 trap "$server -s stop" EXIT
 
-export MONO_IOMAP=all XDG_CONFIG_HOME=$PWD/$local
+export MONO_IOMAP=all
 export MONO_BROWSER_ENGINE=webkit MONO_PATH=$PWD/stubs/mono-webkit/bin/Debug/net48
 export APPDATA=${APPDATA:-$HOME/.config}
 case "${1:-start}" in
