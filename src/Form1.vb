@@ -14,7 +14,7 @@ Public Class Form1
 
         Dim lErr As String = "Ramp 8.0 Startup Program Form1 Sub DownloadFiles()"
         Dim lStep As String = " Dim "
-        Dim i As Integer = "1"
+        Dim i As Integer = 1
         Dim LS As String = ""
         Dim LS2 As String = ""
         Dim LS3 As String = ""
