@@ -25,7 +25,7 @@ Public Class Form1
         Dim Response As System.Net.HttpWebResponse = Nothing
         Dim PageSource As String
         Dim s1 As String = ""
-        Dim DownloadFiles1 As Boolean = False
+        Dim DownloadRequired As Boolean = False
         Dim LocalVersion As String = "0"
         Dim Client As New System.Net.WebClient
         Dim s2 As String = ""
@@ -98,9 +98,9 @@ Public Class Form1
             LS3 = APF & "\LocalVersion.txt"
             LS4 = Dir(LS3, FileAttribute.Normal)
             If LS4 = "" Then
-                ' LocalVersion.txt file not found set force DownloadFiles1 = True.
+                ' LocalVersion.txt file not found set force DownloadRequired = True.
                 P("LocalVersion.txt Not Found.")
-                DownloadFiles1 = True
+                DownloadRequired = True
                 GoTo Section4
             Else
                 P("LocalVersion.txt Found.")
@@ -179,10 +179,10 @@ Public Class Form1
             P("Local Version = " & LocalVersion)
 
             If s1 <> LocalVersion Then
-                DownloadFiles1 = True
+                DownloadRequired = True
                 P("Download Files = True")
             Else
-                DownloadFiles1 = False
+                DownloadRequired = False
                 P("Download Files = False")
             End If
 
@@ -202,7 +202,7 @@ Section2:
             LS4 = Dir(LS3, FileAttribute.Normal)
             If LS4 = "" Then
                 P("Local Ramp8-App.exe not Found Set DownloadFiles to True")
-                DownloadFiles1 = True
+                DownloadRequired = True
             Else
                 P("Local Ramp8-App.exe Found")
             End If
@@ -245,7 +245,7 @@ Section4:
 
         ' Download the app if needed.
         Try
-            If DownloadFiles1 = True Then
+            If DownloadRequired = True Then
                 P("New Ramp8-App.bin download required.")
 
                 lStep = " Delete LocalVersion.txt "
