@@ -24,11 +24,11 @@ Public Class Form1
         Dim PathExist As Boolean = False
         Dim Response As System.Net.HttpWebResponse = Nothing
         Dim PageSource As String
-        Dim s1 As String = ""
+        Dim WebVersion As String = ""
         Dim DownloadRequired As Boolean = False
         Dim LocalVersion As String = "0"
         Dim Client As New System.Net.WebClient
-        Dim s2 As String = ""
+        Dim NotFoundMessage As String = ""
         Dim RunApp As Boolean
 
         gD = True
@@ -174,11 +174,11 @@ Public Class Form1
 
             Pos1 = InStr(LS, "Rel=") + 4
             Pos2 = InStr(LS, ",")
-            s1 = Mid(LS, Pos1, Pos2 - Pos1)
-            P("WebVersion = " & s1)
+            WebVersion = Mid(LS, Pos1, Pos2 - Pos1)
+            P("WebVersion = " & WebVersion)
             P("Local Version = " & LocalVersion)
 
-            If s1 <> LocalVersion Then
+            If WebVersion <> LocalVersion Then
                 DownloadRequired = True
                 P("Download Files = True")
             Else
@@ -295,9 +295,9 @@ Section4:
                 P("Shell to Ramp8-App.exe Completed")
                 RunApp = True
             Else
-                s2 = "The file " & LS3 & " was not found. Check you fire wall and be sure that Ramp8 has permission to download files."
-                MsgBox(s2)
-                P(s2)
+                NotFoundMessage = "The file " & LS3 & " was not found. Check you fire wall and be sure that Ramp8 has permission to download files."
+                MsgBox(NotFoundMessage)
+                P(NotFoundMessage)
                 Label1.Text = "The file " & LS3 & " was not found."
                 ListBox1.Items.Add("The file " & LS3 & " was not found.")
                 RunApp = False
